@@ -34,11 +34,13 @@ Public Class AuditoriaTests
                       auditoria.InsertarTabla("ARTICULOS", "1", "Tornillo", 1, 0, 0, 1, 1, cmd)
                       auditoria.InsertarTabla("ARTICULOS", "2", "Tuerca", 0, 1, 0, 2, 1, cmd)
                       auditoria.InsertarTabla("ARTICULOS", "3", "Arandela", 0, 0, 1, 3, 1, cmd)
+                      auditoria.InsertarTabla("ARTICULOS", "4", "Clavo", 1, 0, 0, 9, 1, cmd)
                   End Sub)
         Dim filas = auditoria.DsRecorrerDescripcionTablas(Hoy, 1).Select("ARCHIVO = 'ARTICULOS'", "CODIGO")
         Assert.Equal({"1|Tornillo|ANA|Administrador|Registro creado|Comercial Norte|" & Hoy,
                       "2|Tuerca|BRUNO|Supervisor|Registro modificado|Comercial Norte|" & Hoy,
-                      "3|Arandela|CARLA|Operador|Registro eliminado|Comercial Norte|" & Hoy},
+                      "3|Arandela|CARLA|Operador|Registro eliminado|Comercial Norte|" & Hoy,
+                      "4|Clavo||Operador|Registro creado|Comercial Norte|" & Hoy},
                      filas.Select(Function(f) String.Join("|", f("CODIGO"), f("DESCRIPCION"), f("USUARIO"), f("NIVEL"), f("ABM"), f("EMPRESA"), f("FECHAABM"))))
     End Sub
 
@@ -76,40 +78,23 @@ Public Class AuditoriaTests
     End Sub
 
     <Fact>
-    Public Sub EliminarHistorialTablas_BorraLoDeLaEmpresaConLaCondicion()
-        Registrar(Sub(cmd)
-                      auditoria.InsertarTabla("MONEDAS", "1", "", 1, 0, 0, 1, 1, cmd)
-                      auditoria.InsertarTabla("MONEDAS", "1", "", 1, 0, 0, 1, 2, cmd)
-                      auditoria.InsertarTabla("BANCOS", "1", "", 1, 0, 0, 1, 2, cmd)
-                  End Sub)
-        Assert.True(auditoria.EliminarHistorialTablas(" AND TABLA = 'MONEDAS'", 2))
-        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIATABLAS WHERE TABLA = 'MONEDAS'"))
-        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIATABLAS WHERE TABLA = 'BANCOS'"))
-    End Sub
-
-    <Fact>
-    Public Sub EliminarHistorialMovimientos_BorraLoDeLaEmpresaConLaCondicion()
+    Public Sub EliminarHistorial_BorraLoDeLaEmpresaConLaCondicion_YNadaSiLaRechaza()
         Registrar(Sub(cmd)
                       For Each empresa In {1, 2}
+                          auditoria.InsertarTabla("MONEDAS", "1", "", 1, 0, 0, 1, empresa, cmd)
                           auditoria.InsertarMovimiento("AJUSTE", "", "", "", "", "", "", Hoy, Hoy, "", "0", "", 1, 0, 0, 1, empresa, cmd)
                       Next
+                      auditoria.InsertarTabla("BANCOS", "1", "", 1, 0, 0, 1, 2, cmd)
                       auditoria.InsertarMovimiento("CHEQUE", "", "", "", "", "", "", Hoy, Hoy, "", "0", "", 1, 0, 0, 1, 2, cmd)
                   End Sub)
+        Assert.True(auditoria.EliminarHistorialTablas(" AND TABLA = 'MONEDAS'", 2))
         Assert.True(auditoria.EliminarHistorialMovimientos(" AND MOVIMIENTO = 'AJUSTE'", 2))
+        Assert.False(auditoria.EliminarHistorialTablas(" AND NOEXISTE = 1", 2))
+        Assert.False(auditoria.EliminarHistorialMovimientos(" AND NOEXISTE = 1", 2))
+        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIATABLAS WHERE TABLA = 'MONEDAS'"))
+        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIATABLAS WHERE TABLA = 'BANCOS'"))
         Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTOS WHERE MOVIMIENTO = 'AJUSTE'"))
         Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTOS WHERE MOVIMIENTO = 'CHEQUE'"))
-    End Sub
-
-    <Fact>
-    Public Sub EliminarHistorial_ConCondicionRechazada_DevuelveFalseYNoBorra()
-        Registrar(Sub(cmd)
-                      auditoria.InsertarTabla("RUBROS", "1", "", 1, 0, 0, 1, 1, cmd)
-                      auditoria.InsertarMovimiento("NOTA", "", "", "", "", "", "", Hoy, Hoy, "", "0", "", 1, 0, 0, 1, 1, cmd)
-                  End Sub)
-        Assert.False(auditoria.EliminarHistorialTablas(" AND NOEXISTE = 1", 1))
-        Assert.False(auditoria.EliminarHistorialMovimientos(" AND NOEXISTE = 1", 1))
-        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIATABLAS WHERE TABLA = 'RUBROS'"))
-        Assert.Equal("1", Consultar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTOS WHERE MOVIMIENTO = 'NOTA'"))
     End Sub
 
     <Fact>
