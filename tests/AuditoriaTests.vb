@@ -55,8 +55,11 @@ Public Class AuditoriaTests
     End Sub
 
     <Fact>
-    Public Sub Eliminar_BorraSoloEseCargo()
+    Public Sub Eliminar_BorraSoloEseCargo_YAvisaSiNoPuede()
         Registrar(Sub(cmd) auditoria.Eliminar(2, cmd))
+        Using cerrada As New SqlConnection(BD.ABD.CadenaConexion)
+            Assert.Throws(Of InvalidOperationException)(Sub() auditoria.Eliminar(1, New SqlCommand With {.Connection = cerrada}))
+        End Using
         Assert.Equal("1", Consultar("SELECT COUNT(*) FROM CARGO WHERE CODCARGO = 1"))
         Assert.Equal("0", Consultar("SELECT COUNT(*) FROM CARGO WHERE CODCARGO = 2"))
     End Sub
