@@ -49,9 +49,7 @@ Public Class Auditoria
 
         sql = ""
 
-        sql = "DECLARE @CODIGO AS NUMERIC(25) " & _
-        "SET @CODIGO = (SELECT ISNULL(MAX(CODIGO), 0) + 1 FROM AUDITORIATABLAS) " & _
-        "INSERT INTO AUDITORIATABLAS(" & _
+        sql = "INSERT INTO AUDITORIATABLAS(" & _
             "CODIGO, " & _
             "EMPRESA, " & _
             "TABLA, " & _
@@ -63,7 +61,7 @@ Public Class Auditoria
             "MODIFICAR, " & _
             "ELIMINAR) " & _
          "VALUES(" & _
-            "@CODIGO, " & _
+            "(SELECT ISNULL(MAX(CODIGO), 0) + 1 FROM AUDITORIATABLAS WITH (UPDLOCK, HOLDLOCK)), " & _
             codEmpresa & ", " & _
             "@TABLA, " & _
             "@NUMCODIGO, " & _
@@ -106,9 +104,7 @@ Public Class Auditoria
         End If
 
         sql = ""
-        sql = "DECLARE @CODIGO AS NUMERIC(25) " & _
-        "SET @CODIGO = (SELECT ISNULL(MAX(CODIGO), 0) + 1 FROM AUDITORIAMOVIMIENTOS) " & _
-        "INSERT INTO AUDITORIAMOVIMIENTOS(" & _
+        sql = "INSERT INTO AUDITORIAMOVIMIENTOS(" & _
             "CODIGO, " & _
             "EMPRESA, " & _
             "MOVIMIENTO, " & _
@@ -129,7 +125,7 @@ Public Class Auditoria
             "MODIFICAR, " & _
             "ELIMINAR) " & _
          "VALUES(" & _
-            "@CODIGO, " & _
+            "(SELECT ISNULL(MAX(CODIGO), 0) + 1 FROM AUDITORIAMOVIMIENTOS WITH (UPDLOCK, HOLDLOCK)), " & _
             codEmpresa & ", " & _
             "@MOVIMIENTO, " & _
             "@SUCURSAL, " & _

@@ -129,8 +129,7 @@ Public Module Servidor
 
     ' What this project's T-SQL uses and SQLite lacks.
     Private Function Traducir(sql As String) As String
-        Dim m = Regex.Match(sql, "DECLARE (@\w+) AS \S+ SET \1 = (\(.+? FROM \w+\)) ")
-        If m.Success Then sql = sql.Remove(m.Index, m.Length).Replace(m.Groups(1).Value, m.Groups(2).Value)
+        sql = sql.Replace(" WITH (UPDLOCK, HOLDLOCK)", "")
         sql = Regex.Replace(sql, "CONVERT\(VARCHAR\(\d+\), *([\w.]+), *(103|108)\)",
                             Function(c) "strftime('" & If(c.Groups(2).Value = "103", "%d/%m/%Y", "%H:%M:%S") & "', " & c.Groups(1).Value & ")")
         sql = Regex.Replace(sql, "CAST\((@\w+) \+ ' *([\d:]+) *' AS DATETIME\)", "(substr($1, 7, 4) || '-' || substr($1, 4, 2) || '-' || substr($1, 1, 2) || ' $2')")
