@@ -268,7 +268,7 @@ Public Class Auditoria
     End Function
     Public Function DsRecorrerCodigoTablas(ByVal codigo As Long) As DataTable
 
-        dtCodigo.Rows.Clear()
+        dtCodigo = New DataTable("CODIGO")
         ser.Abrir(sqlc)
         sql = ""
         sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIATABLAS WHERE EMPRESA = " & codigo & " "
@@ -285,7 +285,7 @@ Public Class Auditoria
     End Function
     Public Function DsRecorrerDescripcionTablas(ByVal fecha As String, ByVal codEmpresa As Long) As DataTable
 
-        dtDetalle.Rows.Clear()
+        dtDetalle = New DataTable("AUDITORIA")
         ser.Abrir(sqlc)
         sql = ""
         sql = " SELECT A.CODIGO AS NUMEROABM, E.NOMFANTASIA AS EMPRESA, CONVERT(VARCHAR(10), A.FECHA, 108) AS HORAABM, A.TABLA AS ARCHIVO,  " & _
@@ -317,7 +317,7 @@ Public Class Auditoria
     End Function
     Public Function DsRecorrerCodigoMovimientos(ByVal codigo As Long) As DataTable
 
-        dtCodigo.Rows.Clear()
+        dtCodigo = New DataTable("CODIGO")
         ser.Abrir(sqlc)
         sql = ""
         sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIAMOVIMIENTOS WHERE EMPRESA = " & codigo & " "
@@ -334,7 +334,7 @@ Public Class Auditoria
     End Function
     Public Function DsRecorrerDescripcionMovimientos(ByVal fecha As String, ByVal codEmpresa As Long) As DataTable
 
-        dtDetalle.Rows.Clear()
+        dtDetalle = New DataTable("AUDITORIA")
         ser.Abrir(sqlc)
         sql = ""
         sql = " SELECT A.CODIGO AS NUMEROABM, E.NOMFANTASIA AS EMPRESA, A.MOVIMIENTO AS MOVIMIENTO, " & _
