@@ -37,10 +37,10 @@ Public Class Auditoria
         Me.usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", CStr(codUsuario), codEmpresa)
         Dim nivelusu As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", CStr(codUsuario), codEmpresa)
 
-        If nivelusu = CStr(1) Then
+        If nivelusu = "1" Then
             nivel = "Administrador"
         Else
-            If nivelusu = CStr(2) Then
+            If nivelusu = "2" Then
                 Me.nivel = "Supervisor"
             Else
                 nivel = "Operador"
@@ -93,10 +93,10 @@ Public Class Auditoria
         Me.usuario = funcion.Descripcion_Tabla("DESUSUARIO", "USUARIO", "CODUSUARIO", CStr(codUsuario), codEmpresa)
         Dim nivelusu As String = funcion.Descripcion_Tabla("NIVELCUENTA", "USUARIO", "CODUSUARIO", CStr(codUsuario), codEmpresa)
 
-        If nivelusu = CStr(1) Then
+        If nivelusu = "1" Then
             nivel = "Administrador"
         Else
-            If nivelusu = CStr(2) Then
+            If nivelusu = "2" Then
                 Me.nivel = "Supervisor"
             Else
                 nivel = "Operador"
