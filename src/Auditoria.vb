@@ -266,12 +266,12 @@ Public Class Auditoria
             ser.Cerrar(sqlc)
         End Try
     End Function
-    Public Function DsRecorrerCodigoTablas(ByVal codigo As Long) As DataTable
+    Public Function DsRecorrerCodigoTablas(ByVal codEmpresa As Long) As DataTable
 
         dtCodigo = New DataTable("CODIGO")
         ser.Abrir(sqlc)
         sql = ""
-        sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIATABLAS WHERE EMPRESA = " & codigo & " "
+        sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIATABLAS WHERE EMPRESA = " & codEmpresa & " "
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
@@ -315,12 +315,12 @@ Public Class Auditoria
         Return dtDetalle
 
     End Function
-    Public Function DsRecorrerCodigoMovimientos(ByVal codigo As Long) As DataTable
+    Public Function DsRecorrerCodigoMovimientos(ByVal codEmpresa As Long) As DataTable
 
         dtCodigo = New DataTable("CODIGO")
         ser.Abrir(sqlc)
         sql = ""
-        sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIAMOVIMIENTOS WHERE EMPRESA = " & codigo & " "
+        sql = "SELECT DISTINCT CONVERT(VARCHAR(10),FECHA,103) AS FECHA FROM AUDITORIAMOVIMIENTOS WHERE EMPRESA = " & codEmpresa & " "
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
