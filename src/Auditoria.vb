@@ -11,7 +11,6 @@ Public Class Auditoria
     Private dtCodigo As New DataTable("CODIGO")
     Private dtDetalle As New DataTable("AUDITORIA")
     Private dtMonitoreo As New DataTable("MONITOREO")
-    Private dr As SqlClient.SqlDataReader
     Private da As SqlClient.SqlDataAdapter
     Private usuario As String
     Private nivel As String
@@ -177,7 +176,6 @@ Public Class Auditoria
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             Throw
-        Finally
         End Try
     End Sub
     Public Function Tablas() As DataSet
@@ -411,7 +409,6 @@ Public Class Auditoria
             da = New SqlDataAdapter(cmd)
             da.Fill(dtMonitoreo)
         Catch ex As Exception
-        Finally
         End Try
         Return dtMonitoreo
     End Function
