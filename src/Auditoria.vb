@@ -169,14 +169,10 @@ Public Class Auditoria
 
     End Sub
     Public Sub Eliminar(ByVal codigo As Long, ByVal cmd As SqlCommand)
-        Try
-            sql = ""
-            sql = "DELETE FROM CARGO WHERE CODCARGO = " & codigo & " "
-            cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-        Catch ex As Exception
-            Throw
-        End Try
+        sql = ""
+        sql = "DELETE FROM CARGO WHERE CODCARGO = " & codigo & " "
+        cmd.CommandText = sql
+        cmd.ExecuteNonQuery()
     End Sub
     Public Function Tablas() As DataSet
         Dim ds As New DataSet
