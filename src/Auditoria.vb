@@ -8,8 +8,8 @@ Public Class Auditoria
     Private cmd As SqlClient.SqlCommand
     Private myTrans As SqlClient.SqlTransaction
     Private sql As String
-    Private dtCodigo As New DataTable("CODIGO")
-    Private dtDetalle As New DataTable("AUDITORIA")
+    Private dtCodigo As DataTable
+    Private dtDetalle As DataTable
     Private dtMonitoreo As New DataTable("MONITOREO")
     Private da As SqlClient.SqlDataAdapter
     Private usuario As String
